@@ -105,7 +105,10 @@ Public MustInherit Class DbProviderBase
             End If
             ' A Nothing TypeMap is also cached, so a connection string whose DataTypes collection
             ' was unusable is not queried again.
-            If Not _staticTypeMap.TryGetValue(ConnectionString, TypeMap) Then
+            ' A provider set up from ConnectionElement alone has no ConnectionString; its element
+            ' then stands for the connection.
+            Dim sKey As String = If(ConnectionString, ConnectionElement.OuterXml)
+            If Not _staticTypeMap.TryGetValue(sKey, TypeMap) Then
                 Dim dt As DataTable = ConnectionGetSchema("DataTypes")
                 If dt IsNot Nothing Then
                     Dim dbTypeIndex As Integer = -1
@@ -163,7 +166,7 @@ Public MustInherit Class DbProviderBase
                     End If
                 End If
 
-                _staticTypeMap.Add(ConnectionString, TypeMap)
+                _staticTypeMap.Add(sKey, TypeMap)
             End If
 
             TypeMapInitialized = True

@@ -3,6 +3,7 @@
 ''' </summary>
 Public Enum DatabaseType
 
+       DB_TYPE_UNKNOWN = 0
        DB_TYPE_SQLSERVER = 1
        DB_TYPE_MYSQL = 3
        DB_TYPE_ORACLE = 4
