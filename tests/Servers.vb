@@ -1,0 +1,50 @@
+''' <summary>
+''' The servers that tests/run starts, with the test tables that the SQL files in sql/ build once.
+''' </summary>
+Public Class Servers
+
+    Public Const PostgreSqlConnectionString As String = "Host=localhost;Port=5432;Database=mdtest;Username=mdtest;Password=mdtest"
+    Public Const MySqlConnectionString As String = "Server=localhost;Port=3306;Database=mdtest;User ID=mdtest;Password=mdtest"
+
+    Public Sub New()
+        Using connection As New Npgsql.NpgsqlConnection(PostgreSqlConnectionString)
+            Run(connection, "postgresql.sql")
+        End Using
+        Using connection As New MySqlConnector.MySqlConnection(MySqlConnectionString)
+            Run(connection, "mysql.sql")
+        End Using
+    End Sub
+
+    Private Shared Sub Run(connection As DbConnection, file As String)
+        connection.Open()
+        Using command As DbCommand = connection.CreateCommand()
+            command.CommandText = IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "sql", file))
+            command.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' One connection element, as a calling program reads it from its definition.
+    ''' </summary>
+    Public Shared Function Element(xml As String) As XmlElement
+        Dim doc As New XmlDocument()
+        doc.LoadXml(xml)
+        Return doc.DocumentElement
+    End Function
+
+    Public Shared Function PostgreSqlElement(Optional password As String = "mdtest") As XmlElement
+        Return Element("<Connection ID=""pg"" Type=""PostgreSQL"" PostgreSQLServer=""localhost"" PostgreSQLPort=""5432"" " &
+                       "PostgreSQLDatabase=""mdtest"" PostgreSQLUser=""mdtest"" PostgreSQLPassword=""" & password & """ />")
+    End Function
+
+    Public Shared Function MySqlElement(Optional password As String = "mdtest") As XmlElement
+        Return Element("<Connection ID=""my"" Type=""MySQL"" MySqlServer=""localhost"" MySqlDatabase=""mdtest"" " &
+                       "MySqlUser=""mdtest"" MySqlPassword=""" & password & """ />")
+    End Function
+
+End Class
+
+<CollectionDefinition("Servers")>
+Public Class ServersCollection
+    Implements ICollectionFixture(Of Servers)
+End Class

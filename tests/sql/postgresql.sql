@@ -1,0 +1,8 @@
+DROP VIEW IF EXISTS customer_orders;
+DROP TABLE IF EXISTS orders;
+DROP TABLE IF EXISTS customer;
+CREATE TABLE customer (id integer PRIMARY KEY, name varchar(40) NOT NULL, joined date);
+CREATE TABLE orders (id integer PRIMARY KEY, customer_id integer NOT NULL REFERENCES customer (id), amount numeric(10,2));
+CREATE VIEW customer_orders AS SELECT c.name, o.amount FROM customer c JOIN orders o ON o.customer_id = c.id;
+INSERT INTO customer VALUES (1, 'Ann', '2026-01-05'), (2, 'Bob', '2026-02-10');
+INSERT INTO orders VALUES (10, 1, 12.50), (11, 1, 7.25), (12, 2, 100.00);
