@@ -868,7 +868,7 @@ Public Class DatabaseConnection
                 Case Else
                     result = DatabaseType.DB_TYPE_SQLSERVER
             End Select
-            If ConnStr = "" Then
+        ElseIf ConnStr <> "" Then
                 If ConnStr.ToLower(CultureInfo.InvariantCulture).IndexOf(".sdf") > -1 Then
                     result = DatabaseType.DB_TYPE_SQLCE
                 ElseIf InStr(1, ConnStr, ".Oracle", CompareMethod.Text) Then
@@ -890,7 +890,6 @@ Public Class DatabaseConnection
                 Else
                     result = DatabaseType.DB_TYPE_SQLSERVER
                 End If
-            End If
         End If
         Return result
 

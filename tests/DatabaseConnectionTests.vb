@@ -30,4 +30,22 @@ Public Class DatabaseConnectionTests
         Assert.Equal(databaseType, connection.DatabaseType)
     End Sub
 
+    <Fact>
+    Public Sub GetDBType_ReadsTheNameWhenItIsGiven()
+        Assert.Equal(DatabaseType.DB_TYPE_MYSQL, DatabaseConnection.GetDBType("MySQL"))
+        Assert.Equal(DatabaseType.DB_TYPE_SQLSERVER, DatabaseConnection.GetDBType("Sybase"))
+        Assert.Equal(DatabaseType.DB_TYPE_UNKNOWN, DatabaseConnection.GetDBType("", ""))
+    End Sub
+
+    <Fact>
+    Public Sub GetDBType_ReadsTheStringWhenNoNameIsGiven()
+        Assert.Equal(DatabaseType.DB_TYPE_MYSQL, DatabaseConnection.GetDBType("", "User=u;Password=p;Server=h;Database=d;Port=3306;"))
+        Assert.Equal(DatabaseType.DB_TYPE_POSTGRESQL, DatabaseConnection.GetDBType("", "Driver={PostgreSQL Unicode};Server=h;"))
+    End Sub
+
+    <Fact>
+    Public Sub GetConnectionType_TellsMySqlFromItsText()
+        Assert.Equal(ConnectionType.CN_TYPE_MYSQL, DatabaseConnection.GetConnectionType("User=u;Password=p;Server=h;Database=d;Port=3306;"))
+    End Sub
+
 End Class
