@@ -8,19 +8,24 @@ Public Class Servers
 
     Public Sub New()
         Using connection As New Npgsql.NpgsqlConnection(PostgreSqlConnectionString)
-            Run(connection, "postgresql.sql")
+            Run(connection, "postgresql.sql", "vertica.sql", "openedge.sql")
         End Using
         Using connection As New MySqlConnector.MySqlConnection(MySqlConnectionString)
-            Run(connection, "mysql.sql")
+            Run(connection, "mysql.sql", "1010data.sql")
         End Using
+        ' The calling program's part: the factories of the engines that have no driver here.
+        DbProviderFactories.RegisterFactory("Vertica", VerticaClient.VerticaClientFactory.Instance)
+        DbProviderFactories.RegisterFactory("1010data", MySqlConnector.MySqlConnectorFactory.Instance)
     End Sub
 
-    Private Shared Sub Run(connection As DbConnection, file As String)
+    Private Shared Sub Run(connection As DbConnection, ParamArray files As String())
         connection.Open()
-        Using command As DbCommand = connection.CreateCommand()
-            command.CommandText = IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "sql", file))
-            command.ExecuteNonQuery()
-        End Using
+        For Each file In files
+            Using command As DbCommand = connection.CreateCommand()
+                command.CommandText = IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "sql", file))
+                command.ExecuteNonQuery()
+            End Using
+        Next
     End Sub
 
     ''' <summary>
