@@ -26,6 +26,14 @@ Public Class NoServerTests
     End Sub
 
     <Fact>
+    Public Sub UnregisteredType_TestConnectionFailsWithTheFactoryError()
+        Dim provider As New PostgreSqlDataBaseProvider With {.ConnectionElement = Servers.Element("<C Type='Informix' ConnectionString='Host=h'/>")}
+        Dim message As String = Nothing
+        Assert.False(provider.TestConnection(message))
+        Assert.Contains("Informix", message)
+    End Sub
+
+    <Fact>
     Public Sub SqlServer_MapsTypeNames()
         Dim provider As New SqlServerDataBaseProvider()
         Assert.Equal(OleDb.OleDbType.VarChar, provider.ColumnTypeToOleDBType("varchar(50)"))

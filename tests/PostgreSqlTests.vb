@@ -66,6 +66,15 @@ Public Class PostgreSqlTests
     End Sub
 
     <Fact>
+    Public Sub Failures_NameTheProvider()
+        Dim columns = Assert.Throws(Of Exception)(Function() Provider().GetTableColumnList("public", "missing", Nothing))
+        Assert.StartsWith("Getting list of PostgreSQL columns failed.", columns.Message)
+        Assert.Contains("missing", columns.Message)
+        Dim query = Assert.Throws(Of Exception)(Function() Provider().RunQuery("SELECT nothing FROM orders", Nothing))
+        Assert.StartsWith("Running PostgreSQL query failed - ", query.Message)
+    End Sub
+
+    <Fact>
     Public Sub GetDefaultSchema_IsEmpty()
         Assert.Equal(String.Empty, Provider().GetDefaultSchema())
     End Sub
