@@ -224,6 +224,9 @@ Public Class DatabaseConnection
         If xmlConnection.GetAttribute("Tokenized") = "True" Then
             ' Action: Need to decode/create the actual Connection String
             Dim connStr As String = ""
+            ' The database type comes from ahDBType here, not from Type as in the old branch. It is
+            ' set first, so the DBType setter does not clear the type that a case below pins.
+            aConnection.DBType = xmlConnection.GetAttribute("ahDBType")
             ' The Type attribute is matched without regard to case. DB2 and iSeries share the DB2
             ' connection type and the DB2ConnectionString attribute in this branch.
             Select Case xmlConnection.GetAttribute("Type").ToLower(CultureInfo.InvariantCulture)
@@ -328,8 +331,6 @@ Public Class DatabaseConnection
             aConnection.ActualConnectionString = connStr
             ' In this branch both strings keep the raw attribute text unchanged.
             aConnection.ConnectionString = connStr ' Client needs to decode connection string
-            ' The database type comes from ahDBType here, not from Type as in the old branch.
-            aConnection.DBType = xmlConnection.GetAttribute("ahDBType")
         Else ' old way
 
             Dim typeName As String = xmlConnection.GetAttribute("Type").ToLower(CultureInfo.InvariantCulture)
@@ -620,10 +621,10 @@ Public Class DatabaseConnection
 
                 Dim parms As XmlNode = xmlConnection.SelectSingleNode("DB2Params")
                 If Not IsNothing(parms) Then
-                    ' Unlike the other params loops, every attribute is appended here, including
-                    ' those whose names start with rdIde.
                     For Each attr As XmlAttribute In parms.Attributes
-                        myInitStr &= attr.Name & "=" & attr.Value & ";"
+                        If Not attr.Name.StartsWith("rdIde") Then
+                            myInitStr &= attr.Name & "=" & attr.Value & ";"
+                        End If
                     Next
                 End If
 

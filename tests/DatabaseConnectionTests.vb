@@ -11,8 +11,8 @@ Public Class DatabaseConnectionTests
                 "SERVER=(DESCRIPTION=(ADDRESS=(PROTOCOL=TCP)(HOST=h)(PORT=1521))(CONNECT_DATA=(SERVICE_NAME=d)));uid=u;pwd=p;", ConnectionType.CN_TYPE_ORACLE, DatabaseType.DB_TYPE_ORACLE)>
     <InlineData("<C Type='DB2' DB2Server='h' DB2Database='d' DB2User='u' DB2Password='p'/>",
                 "Server=h:50000;Database=d;UID=u;PWD=p;", ConnectionType.CN_TYPE_DB2, DatabaseType.DB_TYPE_DB2)>
-    <InlineData("<C Type='DB2' DB2Flavor='iSeries' DB2Server='h' DB2Port='446' DB2Database='d' DB2User='u' DB2Password='p'/>",
-                "DataSource=h:446;Database=d;UserID=u;Password=p;", ConnectionType.CN_TYPE_ISERIES, DatabaseType.DB_TYPE_ISERIES)>
+    <InlineData("<C Type='DB2' DB2Flavor='iSeries' DB2Server='h' DB2Port='446' DB2Database='d' DB2User='u' DB2Password='p'><DB2Params rdIdeHint='x' CCSID='37'/></C>",
+                "DataSource=h:446;Database=d;UserID=u;Password=p;CCSID=37;", ConnectionType.CN_TYPE_ISERIES, DatabaseType.DB_TYPE_ISERIES)>
     <InlineData("<C Type='Vertica' VerticaServer='h' VerticaDatabase='d' VerticaUser='u' VerticaPassword='p'/>",
                 "Database=d;Host=h;Port=5433;User=u;Password=p;", ConnectionType.CN_TYPE_VERTICA, DatabaseType.DB_TYPE_VERTICA)>
     <InlineData("<C Type='DataHub' DataHubServer='h' DataHubUser='u' DataHubPassword='p'/>",
@@ -23,6 +23,8 @@ Public Class DatabaseConnectionTests
                 "DataSource=h;", ConnectionType.CN_TYPE_ISERIES, DatabaseType.DB_TYPE_ISERIES)>
     <InlineData("<C Tokenized='True' Type='PostgreSQL' PostgreSQLConnectionString='Host=@Constant.host~;' ahDBType='PostgreSQL'/>",
                 "Host=@Constant.host~;", ConnectionType.CN_TYPE_POSTGRESQL, DatabaseType.DB_TYPE_POSTGRESQL)>
+    <InlineData("<C Tokenized='True' Type='Redshift' ConnectionString='Server=h;Port=5439;Database=d;User Id=u;Password=p;'/>",
+                "Server=h;Port=5439;Database=d;User Id=u;Password=p;", ConnectionType.CN_TYPE_REDSHIFT, DatabaseType.DB_TYPE_REDSHIFT)>
     Public Sub Create_BuildsEachEnginesConnection(xml As String, connectionString As String, connectionType As ConnectionType, databaseType As DatabaseType)
         Dim connection = DatabaseConnection.Create(Servers.Element(xml), False)
         Assert.Equal(connectionString, connection.ConnectionString)
