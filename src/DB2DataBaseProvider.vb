@@ -328,7 +328,7 @@ Public Class DB2DataBaseProvider
                 Return DB2Type.Integer
             Case "bool",
                 "bit"
-                Return DB2Type.Byte
+                Return DB2Type.Boolean
             Case "date"
                 Return DB2Type.Date
             Case "time"
@@ -404,7 +404,7 @@ Public Class DB2DataBaseProvider
             Case DB2Type.Date
                 Return OleDbType.DBDate
             Case DB2Type.DateTime
-                Return OleDbType.DBDate
+                Return OleDbType.DBTimeStamp
             Case DB2Type.DbClob
                 Return OleDbType.LongVarWChar
             Case DB2Type.Decimal
@@ -442,7 +442,7 @@ Public Class DB2DataBaseProvider
             Case DB2Type.RowId
                 Return OleDbType.IUnknown
             Case DB2Type.Serial
-                Return OleDbType.SmallInt
+                Return OleDbType.Integer
             Case DB2Type.Serial8
                 Return OleDbType.BigInt
             Case DB2Type.SmallFloat

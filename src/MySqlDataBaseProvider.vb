@@ -238,7 +238,7 @@ Public Class MySqlDataBaseProvider
 				Return "TimeStamp"
 			Case MySqlDbType.Time
 				Return "Time"
-			Case MySqlDbType.Guid, MySqlDbType.String, MySqlDbType.VarChar, MySqlDbType.VarString, MySqlDbType.Text
+			Case MySqlDbType.Char, MySqlDbType.Guid, MySqlDbType.String, MySqlDbType.VarChar, MySqlDbType.VarString, MySqlDbType.MediumText, MySqlDbType.LongText, MySqlDbType.Text
 				Return "VarChar"
 			Case MySqlDbType.Double
 				Return "Double"

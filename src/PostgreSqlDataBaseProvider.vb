@@ -257,7 +257,7 @@ Public Class PostgreSqlDataBaseProvider
             Case "timestamptz"
                 Return NpgsqlDbType.TimestampTZ
             Case "interval"
-                Return NpgsqlDbType.Timestamp
+                Return NpgsqlDbType.Interval
             Case Else
                 Return Nothing
         End Select

@@ -201,7 +201,7 @@ Inherits DbProviderBase
                 Return OleDbType.Decimal
 
             Case SqlDbType.Float
-                Return OleDbType.Single
+                Return OleDbType.Double
 
             Case SqlDbType.Image
                 Return OleDbType.IUnknown
@@ -222,7 +222,7 @@ Inherits DbProviderBase
                 Return OleDbType.VarWChar
 
             Case SqlDbType.Real
-                Return OleDbType.Double
+                Return OleDbType.Single
 
             Case SqlDbType.SmallDateTime
                 Return OleDbType.Date

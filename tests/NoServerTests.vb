@@ -40,6 +40,8 @@ Public Class NoServerTests
         Assert.Equal(OleDb.OleDbType.IUnknown, provider.ColumnTypeToOleDBType("VARCHAR"))
         Assert.Equal(OleDb.OleDbType.VarWChar, SqlServerDataBaseProvider.ConvertSQLDbTypeToOleDbType(SqlDbType.NVarChar))
         Assert.Equal(OleDb.OleDbType.IUnknown, SqlServerDataBaseProvider.ConvertSQLDbTypeToOleDbType(SqlDbType.Xml))
+        Assert.Equal(OleDb.OleDbType.Double, SqlServerDataBaseProvider.ConvertSQLDbTypeToOleDbType(SqlDbType.Float))
+        Assert.Equal(OleDb.OleDbType.Single, SqlServerDataBaseProvider.ConvertSQLDbTypeToOleDbType(SqlDbType.Real))
         Assert.Equal(OleDb.OleDbType.Empty, SqlServerDataBaseProvider.ConvertSQLDbTypeToOleDbType(CType(99, SqlDbType)))
     End Sub
 
@@ -57,7 +59,7 @@ Public Class NoServerTests
         Assert.Equal(OleDb.OleDbType.IUnknown, New DB2DataBaseProvider().ColumnTypeToOleDBType("blob"))
         Dim iSeries As New ISeriesDataBaseProvider()
         Assert.Equal(DB2DataBaseProvider.DB2Type.BigInt, CType(iSeries.ColumnTypeToDB2Type("bigint"), DB2DataBaseProvider.DB2Type))
-        Assert.Equal(DB2DataBaseProvider.DB2Type.Byte, CType(iSeries.ColumnTypeToDB2Type("bit"), DB2DataBaseProvider.DB2Type))
+        Assert.Equal(DB2DataBaseProvider.DB2Type.Boolean, CType(iSeries.ColumnTypeToDB2Type("bit"), DB2DataBaseProvider.DB2Type))
         Assert.Equal(0, iSeries.ColumnTypeToDB2Type("BIGINT"))
     End Sub
 
