@@ -131,7 +131,7 @@ Public Class DB2DataBaseProvider
             ' Drops a schema prefix that is already on the name, so the query does not name the
             ' schema twice. For example, schema "SALES" with table "SALES.ORDERS" becomes
             ' "ORDERS", and the query reads "SALES.ORDERS".
-            tableName = tableName.Replace(schemaName + ".", "")
+            tableName = tableName.Substring(Len(schemaName) + 1)
         End If
 
         Dim ret As New List(Of DataBaseColumn)

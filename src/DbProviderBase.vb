@@ -327,7 +327,7 @@ Public MustInherit Class DbProviderBase
         ' A qualified name is trimmed to the bare table. For example, schema "dbo" with table
         ' "dbo.Orders" becomes "Orders".
         If Not String.IsNullOrEmpty(schemaName) AndAlso tableName.StartsWith(schemaName + ".") Then
-            tableName = tableName.Replace(schemaName + ".", "")
+            tableName = tableName.Substring(schemaName.Length + 1)
         End If
         Dim sSql As String = GetTableColumnListQuery(schemaName, tableName, sqlSource)
         Dim schemaTable As DataTable = Nothing

@@ -110,7 +110,7 @@ Public Class OracleDataBaseProvider
     Overrides Function GetTableColumnList(ByVal schemaName As String, ByVal tableName As String, ByVal sqlSource As String) As System.Collections.Generic.List(Of DataBaseColumn)
         ' A schema-qualified name is reduced to the bare table name, so "HR.EMP" with schema "HR"
         ' becomes "EMP". ALL_TAB_COLUMNS stores these names separately.
-        If tableName.StartsWith(schemaName & ".") Then tableName = tableName.Replace(schemaName & ".", "")
+        If tableName.StartsWith(schemaName & ".") Then tableName = tableName.Substring(Len(schemaName) + 1)
         Dim columnList As New System.Collections.Generic.List(Of DataBaseColumn)
         Dim strSQL As String
         If Not String.IsNullOrEmpty(sqlSource) Then

@@ -113,7 +113,7 @@ Inherits DbProviderBase
         Else
             ' Drops a schema prefix that is already on the name. For example, schema "dbo" and
             ' table "dbo.Orders" give "[dbo].[Orders]" rather than "[dbo].[dbo.Orders]".
-            If (tableName.StartsWith(schemaName & ".")) Then tableName = tableName.Replace(schemaName & ".", "")
+            If (tableName.StartsWith(schemaName & ".")) Then tableName = tableName.Substring(Len(schemaName) + 1)
             Return String.Format("SELECT * FROM {0}{2}{1}.{0}{3}{1} WHERE 1=2", BRCT_OPN, BRCT_CLS, schemaName, tableName)
         End If
     End Function

@@ -94,7 +94,7 @@ Friend Class rdSupportFile
             fileName = fileName.Split("?"c)(0)
         End If
 
-        If System.IO.File.Exists(localAppPath & "_SupportFiles\" & fileName) Then
+        If System.IO.File.Exists(localAppPath & "_SupportFiles" & slash & fileName) Then
             suppFilePath = "_SupportFiles/"
         Else
             ' Unlike getLocalPath, this picks the type folder without checking that the file is
