@@ -31,32 +31,42 @@ Public Class DB2DataBaseProvider
     End Property
 
     ''' <summary>
-    ''' GetRelations reads this result by position, so an override must return these eight columns
+    ''' GetRelations reads this result by position, so an override must return these nine columns
     ''' in this order. CURRENT SERVER fills both database columns because the catalog only describes
     ''' the connected database.
     ''' </summary>
     Protected Overridable Function GetRelationsQuery() As String
         ' Gives one row per key column of each foreign-key constraint (TYPE 'F'), joined by
-        ' constraint name. The excluded schemas are matched by exact name here, unlike the prefix
-        ' patterns in GetSchemaTableQuery.
+        ' schema, table and constraint name, with the parent key's column in the same place. The
+        ' excluded schemas are matched by exact name here, unlike the prefix patterns in
+        ' GetSchemaTableQuery.
         Return "SELECT CURRENT SERVER AS pk_db, " &
             "SYSCAT.REFERENCES.REFTABSCHEMA AS pk_schema, " &
             "SYSCAT.REFERENCES.REFTABNAME AS pk_table, " &
-            "SYSCAT.REFERENCES.REFKEYNAME AS pk_column, " &
+            "PKCOL.COLNAME AS pk_column, " &
             "CURRENT SERVER AS fk_db, " &
             "SYSCAT.TABCONST.TABSCHEMA AS fk_schema, " &
             "SYSCAT.TABCONST.TABNAME AS fk_table, " &
-            "SYSCAT.KEYCOLUSE.COLNAME AS fk_column " &
+            "SYSCAT.KEYCOLUSE.COLNAME AS fk_column, " &
+            "SYSCAT.TABCONST.CONSTNAME AS fk_name " &
             "FROM " &
             "   SYSCAT.TABCONST, " &
             "   SYSCAT.REFERENCES, " &
-            "   SYSCAT.KEYCOLUSE " &
+            "   SYSCAT.KEYCOLUSE, " &
+            "   SYSCAT.KEYCOLUSE PKCOL " &
             "WHERE " &
             "   SYSCAT.REFERENCES.TABSCHEMA NOT IN ('HEALTHMETRICS','DSJOBMGR','DSSHSV1','IBMPDQ','DSSCHED','PROCMGMT') " &
             "   AND SYSCAT.TABCONST.TYPE = 'F' " &
             "   AND SYSCAT.REFERENCES.CONSTNAME = SYSCAT.TABCONST.CONSTNAME " &
+            "   AND SYSCAT.REFERENCES.TABSCHEMA = SYSCAT.TABCONST.TABSCHEMA " &
+            "   AND SYSCAT.REFERENCES.TABNAME = SYSCAT.TABCONST.TABNAME " &
             "   AND SYSCAT.KEYCOLUSE.CONSTNAME = SYSCAT.TABCONST.CONSTNAME " &
-            "   AND SYSCAT.KEYCOLUSE.TABNAME = SYSCAT.TABCONST.TABNAME"
+            "   AND SYSCAT.KEYCOLUSE.TABSCHEMA = SYSCAT.TABCONST.TABSCHEMA " &
+            "   AND SYSCAT.KEYCOLUSE.TABNAME = SYSCAT.TABCONST.TABNAME " &
+            "   AND PKCOL.CONSTNAME = SYSCAT.REFERENCES.REFKEYNAME " &
+            "   AND PKCOL.TABSCHEMA = SYSCAT.REFERENCES.REFTABSCHEMA " &
+            "   AND PKCOL.TABNAME = SYSCAT.REFERENCES.REFTABNAME " &
+            "   AND PKCOL.COLSEQ = SYSCAT.KEYCOLUSE.COLSEQ"
     End Function
 
     Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
@@ -73,9 +83,9 @@ Public Class DB2DataBaseProvider
                     Using rdr = cmd.ExecuteReader()
                         Dim pk_Db, pk_Schema, pk_Table, pk_Col, fk_Db, fk_Schema, fk_Table, fk_Col As String
                         While rdr.Read
-                            ' objName is the running row index, so no two rows pass the same name
-                            ' to GetOrCreate.
-                            Dim objName As String = i.ToString
+                            ' objName is the constraint name, so the columns of one foreign key
+                            ' end up in one relation.
+                            Dim objName As String = rdr.Item(8).ToString
                             ' A DBNull item becomes an empty string through ToString rather than
                             ' throwing.
                             pk_Db = rdr.Item(0).ToString

@@ -176,7 +176,8 @@ Public Class ISeriesDataBaseProvider
             " fktable_cat AS fk_db, " & _
             " fktable_schem AS fk_schema, " & _
             " fktable_name AS fk_table, " & _
-            " fkcolumn_name AS fk_column " & _
+            " fkcolumn_name AS fk_column, " & _
+            " fk_name AS fk_name " & _
             " FROM " & _
             " SYSIBM.SQLFOREIGNKEYS " & _
               "WHERE " & _

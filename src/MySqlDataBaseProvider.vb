@@ -33,7 +33,7 @@ Public Class MySqlDataBaseProvider
 
 	''' <summary>
 	''' Returns an empty list for ADO connections. Otherwise it returns one entry per
-	''' foreign-key column row found in INFORMATION_SCHEMA for the given schema.
+	''' foreign-key constraint found in INFORMATION_SCHEMA for the given schema.
 	''' </summary>
 	Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
 		Dim lstRelations As List(Of T) = New List(Of T)()
@@ -50,7 +50,8 @@ Public Class MySqlDataBaseProvider
 				 " COLUMN_NAME AS column_name, " & _
 				 " REFERENCED_TABLE_SCHEMA AS foreign_table_schema,  " & _
 				 " REFERENCED_TABLE_NAME AS foreign_table_name,  " & _
-				 " REFERENCED_COLUMN_NAME AS foreign_column_name  " & _
+				 " REFERENCED_COLUMN_NAME AS foreign_column_name,  " & _
+				 " CONSTRAINT_NAME AS constraint_name  " & _
 				 " FROM INFORMATION_SCHEMA.KEY_COLUMN_USAGE  " & _
 				 " WHERE REFERENCED_TABLE_NAME IS NOT NULL AND TABLE_SCHEMA = '{0}'"
 
@@ -72,10 +73,9 @@ Public Class MySqlDataBaseProvider
 							cm.CommandText = String.Format(strSQL, If(databaseName, "").Replace("\", "\\").Replace("'", "''"))
 							Using drRel As Data.IDataReader = cm.ExecuteReader()
 								Do While drRel.Read()
-									' The key is the row counter, so each row passes a
-									' distinct key and the columns of a multi-column key are
-									' not grouped under one key.
-									cKey = counter.ToString()
+									' The key is the constraint name, so the columns of a
+									' multi-column key are grouped under one key.
+									cKey = CStr(drRel("constraint_name"))
 									pkSchema = CStr(drRel("foreign_table_schema"))
 									pkTable = CStr(drRel("foreign_table_name"))
 									pkColumn = CStr(drRel("foreign_column_name"))
@@ -83,8 +83,7 @@ Public Class MySqlDataBaseProvider
 									fkTable = CStr(drRel("table_name"))
 									fkColumn = CStr(drRel("column_name"))
 									' The referenced (parent) schema and table go in the first
-									' set, and the referencing table in the second. No
-									' constraint name is read, so an empty name is passed.
+									' set, and the referencing table in the second.
 									oRelation = DataBaseRelation.GetOrCreate(Of T)(lstRelations, cKey, "", pkSchema, pkTable, "", fkSchema, fkTable)
 									oKeyColumns = New DataBaseRelationKeyColumns()
 									' pkColumn holds the referenced column, matching the first

@@ -146,14 +146,14 @@ Public Class OpenEdgeDataBaseProvider
 		Dim tmpChildTable As String = DirectCast(row(5), String)
 		Dim tmpChildColumn As String = DirectCast(row(6), String)
 
-		' The constraint name is passed as the key. The child schema and table go in the first
-		' set and the parent in the second, the reverse of the MySQL provider.
-		Dim oRelation As T = DataBaseRelation.GetOrCreate(Of T)(lstRelations, tmpConstraintName, tmpChildSchema, "", tmpChildTable, tmpParentSchema, "", tmpParentTable)
+		' The constraint name is passed as the key. The parent (referenced) schema and table go
+		' in the first set and the child in the second, as in the MySQL provider.
+		Dim oRelation As T = DataBaseRelation.GetOrCreate(Of T)(lstRelations, tmpConstraintName, tmpParentSchema, "", tmpParentTable, tmpChildSchema, "", tmpChildTable)
 		Dim oKeyColumns As DataBaseRelationKeyColumns = New DataBaseRelationKeyColumns()
-		' pkColumn pairs with the first table set passed above, so here it receives the child
+		' pkColumn pairs with the first table set passed above, so here it receives the parent
 		' column.
-		oKeyColumns.pkColumn = tmpChildColumn
-		oKeyColumns.fkColumn = tmpParentColumn
+		oKeyColumns.pkColumn = tmpParentColumn
+		oKeyColumns.fkColumn = tmpChildColumn
 		oRelation.keyColumns.Add(oKeyColumns)
 	End Sub
 

@@ -82,9 +82,9 @@ Public Class OracleDataBaseProvider
                     Using linkReader As IDataReader = linkCmd.ExecuteReader()
                         While linkReader.Read()
 
-                            ' The id is the row counter, so every row read gets a distinct id: 0,
-                            ' 1, 2 and so on.
-                            Dim relationId As String = idx.ToString
+                            ' The id is the constraint name, so the columns of one foreign key
+                            ' end up in one relation.
+                            Dim relationId As String = linkReader("constraint_name")
                             Dim fkSchema As String = linkReader("reference_table_schema")
                             Dim fkTable As String = linkReader("reference_table_name")
                             Dim pkSchema As String = linkReader("pk_table_schema")

@@ -13,7 +13,8 @@ Public Class PostgreSqlDataBaseProvider
 
     ''' <summary>
     ''' Columns are read by position, so this loop depends on the select order of GetRelationQuery:
-    ''' foreign-key schema, table and column first, then the referenced schema, table and column.
+    ''' foreign-key schema, table and column first, then the referenced schema, table and column,
+    ''' then the constraint name.
     ''' </summary>
     Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional ByVal databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
         Dim query As String = GetRelationQuery()
@@ -27,9 +28,9 @@ Public Class PostgreSqlDataBaseProvider
                     com.CommandText = query
                     Using reader As IDataReader = com.ExecuteReader
                         While (reader.Read())
-                            ' The ID is the row index, so every row passes a different ID to
-                            ' GetOrCreate.
-                            Dim strRelationID As String = CStr(relationCount)
+                            ' The ID is the constraint name, so the columns of one foreign key
+                            ' end up in one relation.
+                            Dim strRelationID As String = CStr(reader.Item(6))
                             ' CStr throws on a DBNull value, and the Catch below turns that into a
                             ' relations error.
                             Dim fkjTableSchema As String = CStr(reader.Item(0))
@@ -61,25 +62,30 @@ Public Class PostgreSqlDataBaseProvider
     End Function
 
     ''' <summary>
-    ''' Tables are joined by constraint name alone. One row comes back per foreign-key column
-    ''' pairing.
+    ''' One row comes back per foreign-key column, paired with the referenced column in the same
+    ''' place of the constraint, and the constraint's name last. Rows keep the key's column order.
     ''' </summary>
     Protected Overridable Function GetRelationQuery() As String
         Return " SELECT " & _
-               "     table_constraints.table_schema, " & _
-               "     table_constraints.table_name, " & _
-               "     key_column_usage.column_name,  " & _
-               "     constraint_column_usage.table_schema AS pk_table_schema, " & _
-               "     constraint_column_usage.table_name AS pk_table_name, " & _
-               "     constraint_column_usage.column_name AS pk_column_name  " & _
+               "     fk_schema.nspname AS table_schema, " & _
+               "     fk_table.relname AS table_name, " & _
+               "     fk_column.attname AS column_name,  " & _
+               "     pk_schema.nspname AS pk_table_schema, " & _
+               "     pk_table.relname AS pk_table_name, " & _
+               "     pk_column.attname AS pk_column_name,  " & _
+               "     con.conname AS constraint_name " & _
                " FROM  " & _
-               "     information_schema.table_constraints, " & _
-               "     information_schema.key_column_usage, " & _
-               "     information_schema.constraint_column_usage " & _
+               "     pg_catalog.pg_constraint con, " & _
+               "     generate_subscripts(con.conkey, 1) AS k(i), " & _
+               "     pg_catalog.pg_class fk_table, pg_catalog.pg_namespace fk_schema, pg_catalog.pg_attribute fk_column, " & _
+               "     pg_catalog.pg_class pk_table, pg_catalog.pg_namespace pk_schema, pg_catalog.pg_attribute pk_column " & _
                " WHERE " & _
-               "     table_constraints.constraint_type = 'FOREIGN KEY' " & _
-               "     AND key_column_usage.constraint_name = table_constraints.constraint_name " & _
-               "     AND constraint_column_usage.constraint_name = table_constraints.constraint_name "
+               "     con.contype = 'f' " & _
+               "     AND fk_table.oid = con.conrelid AND fk_schema.oid = fk_table.relnamespace " & _
+               "     AND fk_column.attrelid = con.conrelid AND fk_column.attnum = con.conkey[k.i] " & _
+               "     AND pk_table.oid = con.confrelid AND pk_schema.oid = pk_table.relnamespace " & _
+               "     AND pk_column.attrelid = con.confrelid AND pk_column.attnum = con.confkey[k.i] " & _
+               " ORDER BY con.conname, k.i "
     End Function
 
     ''' <summary>

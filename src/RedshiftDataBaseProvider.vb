@@ -16,8 +16,9 @@ Public Class RedshiftDataBaseProvider
         Dim innerQuery, query As String
         Dim relations As New System.Collections.Generic.List(Of T)
 
-        ' Each constraint is joined to its own table through conrelid, and to that table's first
-        ' column only (attnum = 1), not to the constraint's key columns.
+        ' Each constraint is joined to its own table through conrelid, and to each of its key
+        ' columns in turn: k.i is the column's place in the key (32 at most), and refattnum the
+        ' referenced column in the same place.
         innerQuery = "SELECT " & _
             " co.connamespace, " & _
             " co.conrelid, " & _
@@ -27,30 +28,36 @@ Public Class RedshiftDataBaseProvider
             " co.conname, " & _
             " co.confrelid, " & _
             " tab.tablename, " & _
-            " att.attname " & _
+            " att.attname, " & _
+            " co.confkey[k.i] AS refattnum " & _
             "FROM " & _
             " pg_tables tab, " & _
             " pg_class cl, " & _
+            " pg_namespace ns, " & _
             " pg_constraint co, " & _
-            " pg_attribute att " & _
+            " pg_attribute att, " & _
+            " (SELECT generate_series(1, 32) AS i) k " & _
             "WHERE " & _
             " cl.oid = co.conrelid " & _
             " AND tab.tablename = cl.relname " & _
+            " AND ns.oid = cl.relnamespace " & _
+            " AND tab.schemaname = ns.nspname " & _
             " AND tab.schemaname NOT IN ('template1','template0','postgres','pg_catalog','information_schema') " & _
             " AND cl.oid = att.attrelid " & _
             " AND " & _
-            " 1 = att.attnum"
+            " att.attnum = co.conkey[k.i]"
 
         ' The outer join on confrelid keeps only constraints that reference another table, because
-        ' confrelid is zero for other constraint kinds. The referenced column is again that
-        ' table's first column. pk_table_schema comes from the constraint's namespace.
+        ' confrelid is zero for other constraint kinds. The referenced column is refattnum, and
+        ' pk_table_schema comes from the referenced table's namespace.
         query = String.Format("SELECT " & _
                               " t.schemaname AS table_schema, " & _
                               " t.tablename AS table_name, " & _
                               " t.attname AS column_name, " & _
                               " n.nspname AS pk_table_schema, " & _
                               " cl.relname AS pk_table_name, " & _
-                              " att.attname AS pk_column_name " & _
+                              " att.attname AS pk_column_name, " & _
+                              " t.conname AS constraint_name " & _
                               "FROM " & _
                               " ({0}) t, " & _
                               " pg_class cl, " & _
@@ -58,9 +65,9 @@ Public Class RedshiftDataBaseProvider
                               " pg_namespace n " & _
                               "WHERE " & _
                               " cl.oid = t.confrelid " & _
-                              " AND n.oid = t.connamespace " & _
+                              " AND n.oid = cl.relnamespace " & _
                               " AND cl.oid = att.attrelid " & _
-                              " AND 1 = att.attnum;", innerQuery)
+                              " AND att.attnum = t.refattnum;", innerQuery)
         Try
             Using conn As IDbConnection = GetConnection()
                 conn.Open()
@@ -70,9 +77,9 @@ Public Class RedshiftDataBaseProvider
                     Using reader As IDataReader = com.ExecuteReader
                         Dim relationCount As Integer = 0
                         While (reader.Read())
-                            ' The row index is the relation ID, so each row passes a distinct ID
-                            ' to GetOrCreate.
-                            Dim strRelationID As String = relationCount.ToString()
+                            ' The constraint name is the relation ID, so the columns of one
+                            ' foreign key end up in one relation.
+                            Dim strRelationID As String = CStr(reader.Item("constraint_name"))
                             Dim pkSchemaName As String = CStr(reader.Item("pk_table_schema"))
                             Dim pkTableName As String = CStr(reader.Item("pk_table_name"))
                             Dim pkColumn As String = CStr(reader.Item("pk_column_name"))

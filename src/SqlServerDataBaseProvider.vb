@@ -33,17 +33,17 @@ Inherits DbProviderBase
     'Get Relations Between tables
     Public Overloads Overrides Function GetRelations(Of T As DataBaseRelation)(Optional ByVal databaseName As String = Nothing) As List(Of T)
         ' One row per foreign-key column pair. tp is the table that holds the foreign key
-        ' (parent_object_id), and tr is the table it points to. Rows are sorted by that first
-        ' table's name and then by column id.
+        ' (parent_object_id), and tr is the table it points to, the primary-key side. Rows are
+        ' sorted by the foreign-key table's name and then by column id.
         Dim sql As String = "SELECT distinct " & _
         " fk.name 'FK Name', " & _
-        "tp.name 'pk_table_name', " & _
-        "SCHEMA_NAME(tp.schema_id) 'pk_table_schema', " & _
-        "cp.name 'pk_column_name', " & _
+        "tp.name 'fk_table_name', " & _
+        "SCHEMA_NAME(tp.schema_id) 'fk_table_schema', " & _
+        "cp.name 'fk_column_name', " & _
         "cp.column_id, " & _
-        "tr.name 'reference_table_name', " & _
-        "SCHEMA_NAME(tr.schema_id) 'reference_table_schema', " & _
-        "cr.name 'reference_column_name' , " & _
+        "tr.name 'pk_table_name', " & _
+        "SCHEMA_NAME(tr.schema_id) 'pk_table_schema', " & _
+        "cr.name 'pk_column_name' , " & _
         "cr.column_id, " & _
         "fk.name as constraint_name " & _
         "FROM sys.foreign_keys fk " & _
@@ -55,8 +55,6 @@ Inherits DbProviderBase
         "ORDER BY tp.name, cp.column_id"
 
         Dim relations As New List(Of T)
-        ' Counts rows, so each row gets its own id.
-        Dim index As Int32 = 0
         Try
             Using dbc As IDbConnection = GetConnection()
                 dbc.Open()
@@ -65,16 +63,15 @@ Inherits DbProviderBase
                     cmd.CommandText = sql
                     Using reader As IDataReader = cmd.ExecuteReader()
                         While (reader.Read())
-                            ' The id is different on every row, so GetOrCreate is never given an
-                            ' id it has seen before. Each key-column pair ends up in its own
-                            ' relation with one entry in keyColumns.
-                            Dim id As String = index.ToString()
+                            ' The id is the constraint name, so the key-column pairs of one
+                            ' foreign key end up in one relation.
+                            Dim id As String = CStr(reader("constraint_name"))
                             Dim pkTableSchema As String = CStr(reader("pk_table_schema"))
                             Dim pkTableName As String = CStr(reader("pk_table_name"))
                             Dim pkColumnName As String = CStr(reader("pk_column_name"))
-                            Dim fkTableSchema As String = CStr(reader("reference_table_schema"))
-                            Dim fkTableName As String = CStr(reader("reference_table_name"))
-                            Dim fkColumnName As String = CStr(reader("reference_column_name"))
+                            Dim fkTableSchema As String = CStr(reader("fk_table_schema"))
+                            Dim fkTableName As String = CStr(reader("fk_table_name"))
+                            Dim fkColumnName As String = CStr(reader("fk_column_name"))
 
                             Dim relation As T = DataBaseRelation.GetOrCreate(Of T)(relations, id, _
                                                             pkTableSchema, String.Empty, pkTableName, _
@@ -85,7 +82,6 @@ Inherits DbProviderBase
                             col.fkColumn = fkColumnName
 
                             relation.keyColumns.Add(col)
-                            index += 1
                         End While
                     End Using
                 End Using

@@ -16,17 +16,18 @@ Inherits PostgreSqlDataBaseProvider
         End Get
     End Property
     ''' <summary>
-    ''' constraint_type 'f' keeps only foreign keys. The table_* columns are renamed pk_* so the row
-    ''' has the same column names as the SQL Server relation query.
+    ''' constraint_type 'f' keeps only foreign keys. The reference_* columns, the referenced table,
+    ''' are renamed pk_* and follow the table that holds the key, the order GetRelations reads.
     ''' </summary>
     Protected Overrides Function GetRelationQuery() As String
         Return " " & _
-        "SELECT      foreign_keys.reference_table_schema,  " & _
-        "    foreign_keys.reference_table_name,  " & _
-        "    foreign_keys.reference_column_name,   " & _
-        "    foreign_keys.table_schema AS pk_table_schema,  " & _
-        "    foreign_keys.table_name AS pk_table_name,  " & _
-        "    foreign_keys.column_name AS pk_column_name  " & _
+        "SELECT      foreign_keys.table_schema,  " & _
+        "    foreign_keys.table_name,  " & _
+        "    foreign_keys.column_name,   " & _
+        "    foreign_keys.reference_table_schema AS pk_table_schema,  " & _
+        "    foreign_keys.reference_table_name AS pk_table_name,  " & _
+        "    foreign_keys.reference_column_name AS pk_column_name,  " & _
+        "    foreign_keys.constraint_name  " & _
         " FROM   " & _
         "    v_catalog.foreign_keys  " & _
         "WHERE  " & _

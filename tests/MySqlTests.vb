@@ -49,12 +49,15 @@ Public Class MySqlTests
 
     <Fact>
     Public Sub GetRelations_GivesOrdersToCustomer()
-        Dim relation = Assert.Single(Provider().GetRelations(Of DataBaseRelation)("mdtest"))
+        Dim relations = Provider().GetRelations(Of DataBaseRelation)("mdtest")
+        Dim relation = Assert.Single(relations.Where(Function(r) r.fkTable = "orders"))
         Assert.Equal("customer", relation.pkTable)
-        Assert.Equal("orders", relation.fkTable)
         Dim key = Assert.Single(relation.keyColumns)
         Assert.Equal("id", key.pkColumn)
         Assert.Equal("customer_id", key.fkColumn)
+        Dim composite = Assert.Single(relations.Where(Function(r) r.fkTable = "line_note"))
+        Assert.Equal("line", composite.pkTable)
+        Assert.Equal({"line_no=line_no", "order_id=order_id"}, composite.keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray())
     End Sub
 
     <Fact>

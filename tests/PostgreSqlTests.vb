@@ -57,6 +57,16 @@ Public Class PostgreSqlTests
     End Sub
 
     <Fact>
+    Public Sub GetRelations_PairsTheColumnsOfEachConstraint()
+        Dim relations = Provider().GetRelations(Of DataBaseRelation)().Where(Function(r) r.fkSchema = "parts").OrderBy(Function(r) r.fkTable).ToArray()
+        Assert.Equal({"parts.line_note", "parts.line_part"}, relations.Select(Function(r) r.fkFullTableName).ToArray())
+        For Each relation In relations
+            Assert.Equal("parts.line", relation.pkFullTableName)
+            Assert.Equal({"line_no=line_no", "order_id=order_id"}, relation.keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray())
+        Next
+    End Sub
+
+    <Fact>
     Public Sub RunQuery_GivesSchemaAndTestData()
         Dim result = Provider().RunQuery("SELECT id, amount FROM orders WHERE customer_id = {0} ORDER BY id", "1")
         Assert.Equal({"id", "amount"}, result.Tables("Schema").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("ColumnName"))).ToArray())

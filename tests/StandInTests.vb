@@ -20,13 +20,14 @@ Public Class StandInTests
     End Sub
 
     <Theory, InlineData(True), InlineData(False)>
-    Public Sub Redshift_GetRelations_PairsTheFirstColumnsOfBothTables(useElement As Boolean)
-        Dim relation = Assert.Single(Redshift(useElement).GetRelations(Of DataBaseRelation)())
+    Public Sub Redshift_GetRelations_PairsTheKeyColumns(useElement As Boolean)
+        Dim relations = Redshift(useElement).GetRelations(Of DataBaseRelation)()
+        Dim relation = Assert.Single(relations.Where(Function(r) r.fkTable = "orders"))
         Assert.Equal("public.customer", relation.pkFullTableName)
-        Assert.Equal("public.orders", relation.fkFullTableName)
         Dim key = Assert.Single(relation.keyColumns)
         Assert.Equal("id", key.pkColumn)
-        Assert.Equal("id", key.fkColumn)
+        Assert.Equal("customer_id", key.fkColumn)
+        Assert.Equal({"line_no=line_no", "order_id=order_id"}, Assert.Single(relations.Where(Function(r) r.fkTable = "line_note")).keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray())
     End Sub
 
     <Theory, InlineData(True), InlineData(False)>
@@ -69,15 +70,17 @@ Public Class StandInTests
     End Sub
 
     <Fact>
-    Public Sub Vertica_GetRelations_PutsTheReferencingTableFirst()
-        Dim relation = Assert.Single(Vertica().GetRelations(Of DataBaseRelation)())
-        Assert.Equal("public.orders", relation.pkFullTableName)
-        Assert.Equal("customer_id", relation.keyColumns(0).pkColumn)
-        relation.SwapTables()
+    Public Sub Vertica_GetRelations_PutsTheReferencedTableFirst()
+        Dim relations = Vertica().GetRelations(Of DataBaseRelation)()
+        Assert.Equal(2, Assert.Single(relations.Where(Function(r) r.fkTable = "line_note")).keyColumns.Count)
+        Dim relation = Assert.Single(relations.Where(Function(r) r.fkTable = "orders"))
         Assert.Equal("public.customer", relation.pkFullTableName)
-        Assert.Equal("public.orders", relation.fkFullTableName)
         Assert.Equal("id", relation.keyColumns(0).pkColumn)
-        Assert.Equal("customer_id", relation.keyColumns(0).fkColumn)
+        relation.SwapTables()
+        Assert.Equal("public.orders", relation.pkFullTableName)
+        Assert.Equal("public.customer", relation.fkFullTableName)
+        Assert.Equal("customer_id", relation.keyColumns(0).pkColumn)
+        Assert.Equal("id", relation.keyColumns(0).fkColumn)
     End Sub
 
     <Fact>
@@ -123,10 +126,10 @@ Public Class StandInTests
     End Sub
 
     <Fact>
-    Public Sub OpenEdge_GetRelations_PutsTheChildFirst()
+    Public Sub OpenEdge_GetRelations_PutsTheParentFirst()
         Dim relation = Assert.Single(OpenEdge().GetRelations(Of DataBaseRelation)())
-        Assert.Equal("PUB.Order", relation.pkFullTableName)
-        Assert.Equal("PUB.Customer", relation.fkFullTableName)
+        Assert.Equal("PUB.Customer", relation.pkFullTableName)
+        Assert.Equal("PUB.Order", relation.fkFullTableName)
         Assert.Equal("CustNum", Assert.Single(relation.keyColumns).pkColumn)
     End Sub
 

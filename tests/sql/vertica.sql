@@ -10,10 +10,10 @@ CREATE VIEW v_catalog.view_columns AS
     FROM information_schema.columns c JOIN information_schema.views v USING (table_schema, table_name)
     WHERE c.table_schema NOT IN ('pg_catalog', 'information_schema', 'v_catalog');
 CREATE VIEW v_catalog.foreign_keys AS
-    SELECT k.table_schema, k.table_name, k.column_name,
-           u.table_schema AS reference_table_schema, u.table_name AS reference_table_name,
-           u.column_name AS reference_column_name, 'f'::char(1) AS constraint_type
-    FROM information_schema.table_constraints t
-    JOIN information_schema.key_column_usage k USING (constraint_schema, constraint_name)
-    JOIN information_schema.constraint_column_usage u USING (constraint_schema, constraint_name)
-    WHERE t.constraint_type = 'FOREIGN KEY';
+    SELECT c.conname::text AS constraint_name, fn.nspname::text AS table_schema, f.relname::text AS table_name,
+           fa.attname::text AS column_name, rn.nspname::text AS reference_table_schema,
+           r.relname::text AS reference_table_name, ra.attname::text AS reference_column_name, 'f'::char(1) AS constraint_type
+    FROM pg_constraint c, generate_subscripts(c.conkey, 1) AS k(i),
+         pg_class f, pg_namespace fn, pg_attribute fa, pg_class r, pg_namespace rn, pg_attribute ra
+    WHERE c.contype = 'f' AND f.oid = c.conrelid AND fn.oid = f.relnamespace AND fa.attrelid = f.oid AND fa.attnum = c.conkey[k.i]
+      AND r.oid = c.confrelid AND rn.oid = r.relnamespace AND ra.attrelid = r.oid AND ra.attnum = c.confkey[k.i];
