@@ -72,7 +72,6 @@ Public Class DB2DataBaseProvider
     Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
         Dim ret As New List(Of T)
         Dim r As T = Nothing
-        Dim i As Integer = 0
 
         Try
             Using cn As IDbConnection = GetConnection()
@@ -105,7 +104,6 @@ Public Class DB2DataBaseProvider
                             rdkc.fkColumn = fk_Col
                             rd.keyColumns.Add(rdkc)
 
-                            i = i + 1
                         End While
                     End Using
                 End Using

@@ -38,7 +38,6 @@ Public Class MySqlDataBaseProvider
 	Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
 		Dim lstRelations As List(Of T) = New List(Of T)()
 		Dim pkSchema, pkTable, pkColumn, fkSchema, fkTable, fkColumn As String
-		Dim counter As Integer
 		Dim cKey As String
 		Dim strSQL As String
 		Dim oRelation As T
@@ -55,7 +54,6 @@ Public Class MySqlDataBaseProvider
 				 " FROM INFORMATION_SCHEMA.KEY_COLUMN_USAGE  " & _
 				 " WHERE REFERENCED_TABLE_NAME IS NOT NULL AND TABLE_SCHEMA = '{0}'"
 
-		counter = 0
 		' For ADO connections no query is run and the list stays empty.
 		Select Case ConnectionElement.GetAttribute("Type")
 			Case "ADO"
@@ -91,7 +89,6 @@ Public Class MySqlDataBaseProvider
 									oKeyColumns.pkColumn = pkColumn
 									oKeyColumns.fkColumn = fkColumn
 									oRelation.keyColumns.Add(oKeyColumns)
-									counter += 1
 								Loop
 							End Using
 						End Using

@@ -72,7 +72,6 @@ Public Class OracleDataBaseProvider
             "and c.owner = a.r_owner"
 
         Dim relations As New List(Of T)
-        Dim idx As Integer = 0
         Try
             Using sourceConn As IDbConnection = GetConnection()
                 sourceConn.Open()
@@ -97,7 +96,6 @@ Public Class OracleDataBaseProvider
                             keyColumnCon.pkColumn = pkColumn
                             keyColumnCon.fkColumn = fkColumn
                             relation.keyColumns.Add(keyColumnCon)
-                            idx = idx + 1
                         End While
                     End Using
                 End Using

@@ -19,7 +19,6 @@ Public Class PostgreSqlDataBaseProvider
     Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional ByVal databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
         Dim query As String = GetRelationQuery()
         Dim relations As New System.Collections.Generic.List(Of T)
-        Dim relationCount As Integer = 0
         Try
             Using connection As IDbConnection = GetConnection()
                 connection.Open()
@@ -48,7 +47,6 @@ Public Class PostgreSqlDataBaseProvider
                             k.pkColumn = pkColumn
                             k.fkColumn = fkColumn
                             relation.keyColumns.Add(k)
-                            relationCount += 1
                         End While
                     End Using
                 End Using

@@ -75,7 +75,6 @@ Public Class RedshiftDataBaseProvider
                     com.CommandTimeout = GetCommandTimeout()
                     com.CommandText = query
                     Using reader As IDataReader = com.ExecuteReader
-                        Dim relationCount As Integer = 0
                         While (reader.Read())
                             ' The constraint name is the relation ID, so the columns of one
                             ' foreign key end up in one relation.
@@ -95,7 +94,6 @@ Public Class RedshiftDataBaseProvider
                             k.pkColumn = pkColumn
                             k.fkColumn = fkColumn
                             relation.keyColumns.Add(k)
-                            relationCount += 1
                         End While
                     End Using
                 End Using
