@@ -57,7 +57,7 @@ Public Class MySqlTests
         Assert.Equal("customer_id", key.fkColumn)
         Dim composite = Assert.Single(relations.Where(Function(r) r.fkTable = "line_note"))
         Assert.Equal("line", composite.pkTable)
-        Assert.Equal({"line_no=line_no", "order_id=order_id"}, composite.keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray())
+        Assert.Equal({"line_no=line_no", "order_id=order_id"}, Servers.KeyPairs(composite))
     End Sub
 
     <Fact>

@@ -62,7 +62,7 @@ Public Class PostgreSqlTests
         Assert.Equal({"parts.line_note", "parts.line_part"}, relations.Select(Function(r) r.fkFullTableName).ToArray())
         For Each relation In relations
             Assert.Equal("parts.line", relation.pkFullTableName)
-            Assert.Equal({"line_no=line_no", "order_id=order_id"}, relation.keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray())
+            Assert.Equal({"line_no=line_no", "order_id=order_id"}, Servers.KeyPairs(relation))
         Next
     End Sub
 

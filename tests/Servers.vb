@@ -37,6 +37,13 @@ Public Class Servers
         Return doc.DocumentElement
     End Function
 
+    ''' <summary>
+    ''' A relation's key columns as sorted "pk=fk" pairs.
+    ''' </summary>
+    Public Shared Function KeyPairs(relation As DataBaseRelation) As String()
+        Return relation.keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray()
+    End Function
+
     Public Shared Function PostgreSqlElement(Optional password As String = "mdtest") As XmlElement
         Return Element("<Connection ID=""pg"" Type=""PostgreSQL"" PostgreSQLServer=""localhost"" PostgreSQLPort=""5432"" " &
                        "PostgreSQLDatabase=""mdtest"" PostgreSQLUser=""mdtest"" PostgreSQLPassword=""" & password & """ />")

@@ -27,7 +27,7 @@ Public Class StandInTests
         Dim key = Assert.Single(relation.keyColumns)
         Assert.Equal("id", key.pkColumn)
         Assert.Equal("customer_id", key.fkColumn)
-        Assert.Equal({"line_no=line_no", "order_id=order_id"}, Assert.Single(relations.Where(Function(r) r.fkTable = "line_note")).keyColumns.Select(Function(k) k.pkColumn & "=" & k.fkColumn).OrderBy(Function(k) k).ToArray())
+        Assert.Equal({"line_no=line_no", "order_id=order_id"}, Servers.KeyPairs(Assert.Single(relations.Where(Function(r) r.fkTable = "line_note"))))
     End Sub
 
     <Theory, InlineData(True), InlineData(False)>
