@@ -1,5 +1,4 @@
 Imports System.Collections.Generic
-Imports rdSuperScriptU
 
 Public Class DataBaseRelationKeyColumns
 	Public pkColumn As String

@@ -1,7 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Data
 Imports System.Data.Common
-Imports rdSuperScriptU
 
 Public Class DataHubDataBaseProvider
 	Inherits PostgreSqlDataBaseProvider

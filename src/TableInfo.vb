@@ -1,6 +1,5 @@
 Imports System
 Imports System.Collections.Generic
-Imports rdSuperScript
 Imports System.Data.Common
 
 ''' <summary>
