@@ -346,7 +346,7 @@ Public Class DatabaseConnection
             End If
 
             If typeName = "mysql" Then
-                Dim myCN6PortMySQL As String = ""
+                Dim mySqlPort As String = ""
                 Dim connStr As String = ""
                 ' A full connection string attribute takes precedence over the individual parts.
                 If Not String.IsNullOrEmpty(xmlConnection.GetAttribute("MySqlConnectionString")) Then
@@ -355,13 +355,13 @@ Public Class DatabaseConnection
                 If String.IsNullOrEmpty(connStr) Then
                     ' PORT
                     If (xmlConnection.GetAttribute("MySqlPort").Length = 0) Then
-                        myCN6PortMySQL = "3306"
+                        mySqlPort = "3306"
                     Else
-                        myCN6PortMySQL = xmlConnection.GetAttribute("MySqlPort")
+                        mySqlPort = xmlConnection.GetAttribute("MySqlPort")
                     End If
                     ' Empty parts are still written. For example, user u, server s, database d and
                     ' no port give "User=u;Password=;Server=s;Database=d;Port=3306;".
-                    connStr = "User=" & xmlConnection.GetAttribute("MySqlUser") & ";Password=" & xmlConnection.GetAttribute("MySqlPassword") & ";Server=" & xmlConnection.GetAttribute("MySqlServer") & ";Database=" & xmlConnection.GetAttribute("MySqlDatabase") & ";Port=" & myCN6PortMySQL & ";"
+                    connStr = "User=" & xmlConnection.GetAttribute("MySqlUser") & ";Password=" & xmlConnection.GetAttribute("MySqlPassword") & ";Server=" & xmlConnection.GetAttribute("MySqlServer") & ";Database=" & xmlConnection.GetAttribute("MySqlDatabase") & ";Port=" & mySqlPort & ";"
                 End If
                 ' Child parameter attributes are appended to whichever string was chosen, even a
                 ' supplied full string, as "name=value;". The text before them needs to end in a
@@ -436,7 +436,7 @@ Public Class DatabaseConnection
                 aConnection.DBType = xmlConnection.GetAttribute("Type")
 
             ElseIf typeName = "oracle" Then
-                Dim myCN6PortOracle As String = ""
+                Dim oraclePort As String = ""
                 Dim connStr As String = ""
                 If Not String.IsNullOrEmpty(xmlConnection.GetAttribute("OracleConnectionString")) Then
                     connStr = xmlConnection.GetAttribute("OracleConnectionString")
@@ -451,9 +451,9 @@ Public Class DatabaseConnection
                     End If
 
                     If (xmlConnection.GetAttribute("OraclePort").Length = 0) Then
-                        myCN6PortOracle = "1521"
+                        oraclePort = "1521"
                     Else
-                        myCN6PortOracle = xmlConnection.GetAttribute("OraclePort")
+                        oraclePort = xmlConnection.GetAttribute("OraclePort")
                     End If
 
                     ' The result has this shape:
@@ -463,7 +463,7 @@ Public Class DatabaseConnection
                     ' OracleProtocol always defaults to TCP above, so this test always passes.
                     If OracleProtocol.Length > 0 Then sConnstr.Append(String.Format("(PROTOCOL={0})", OracleProtocol))
                     sConnstr.Append(String.Format("(HOST={0})", xmlConnection.GetAttribute("OracleServer")))
-                    If myCN6PortOracle.Length > 0 Then sConnstr.Append(String.Format("(PORT={0})", myCN6PortOracle))
+                    If oraclePort.Length > 0 Then sConnstr.Append(String.Format("(PORT={0})", oraclePort))
                     sConnstr.Append(")")
                     ' Without a database, CONNECT_DATA is left out entirely and only the address
                     ' remains inside DESCRIPTION.
@@ -550,21 +550,21 @@ Public Class DatabaseConnection
                 aConnection.DatabaseType = DatabaseType.DB_TYPE_DATAHUB
 
             ElseIf typeName = "sqlserver" Then
-                Dim myCN6PortSqlSvr As String = ""
+                Dim sqlServerPort As String = ""
                 Dim connStr As String = xmlConnection.GetAttribute("SqlServerConnectionString")
                 If String.IsNullOrEmpty(connStr) Then
-                    myCN6PortSqlSvr = xmlConnection.GetAttribute("SqlServerPort")
+                    sqlServerPort = xmlConnection.GetAttribute("SqlServerPort")
                     ' A port is joined to the server with a comma, for example "Data
                     ' Source=h,1433;Initial Catalog=db;...". GetConnectionType treats a string
                     ' that starts with "Data Source=" and contains "Initial Catalog=" as SQL
                     ' Server.
-                    If (myCN6PortSqlSvr.Length = 0) Then
+                    If (sqlServerPort.Length = 0) Then
                         connStr = "Data Source=" & xmlConnection.GetAttribute("SqlServer") & _
                                   ";Initial Catalog=" & xmlConnection.GetAttribute("SqlServerDatabase") & _
                                   ";User Id=" & xmlConnection.GetAttribute("SqlServerUser") & _
                                   ";Password=" & xmlConnection.GetAttribute("SqlServerPassword") & ";"
                     Else
-                        connStr = "Data Source=" & xmlConnection.GetAttribute("SqlServer") & "," & myCN6PortSqlSvr & _
+                        connStr = "Data Source=" & xmlConnection.GetAttribute("SqlServer") & "," & sqlServerPort & _
                                   ";Initial Catalog=" & xmlConnection.GetAttribute("SqlServerDatabase") & _
                                   ";User Id=" & xmlConnection.GetAttribute("SqlServerUser") & _
                                   ";Password=" & xmlConnection.GetAttribute("SqlServerPassword") & ";"
@@ -586,38 +586,38 @@ Public Class DatabaseConnection
 
             ElseIf typeName = "db2" Then
                 ' Standard DB2 not iSeries
-                Dim myInitStr2 As String = ""
-                Dim myCN6Port2 As String
-                myCN6Port2 = xmlConnection.GetAttribute("DB2Port")
-                If String.IsNullOrEmpty(myCN6Port2) Then
-                    myCN6Port2 = "50000"
+                Dim myInitStr As String = ""
+                Dim db2Port As String
+                db2Port = xmlConnection.GetAttribute("DB2Port")
+                If String.IsNullOrEmpty(db2Port) Then
+                    db2Port = "50000"
                 End If
                 ' The port is joined to the server with a colon, for example
                 ' "Server=h:50000;Database=d;UID=u;PWD=p;". Empty parts are still written.
-                myInitStr2 = "Server=" & xmlConnection.GetAttribute("DB2Server") & ":" & myCN6Port2 & ";Database=" & xmlConnection.GetAttribute("DB2Database") & ";UID=" & xmlConnection.GetAttribute("DB2User") & ";PWD=" & xmlConnection.GetAttribute("DB2Password") & ";"
+                myInitStr = "Server=" & xmlConnection.GetAttribute("DB2Server") & ":" & db2Port & ";Database=" & xmlConnection.GetAttribute("DB2Database") & ";UID=" & xmlConnection.GetAttribute("DB2User") & ";PWD=" & xmlConnection.GetAttribute("DB2Password") & ";"
                 Dim parms = xmlConnection.SelectSingleNode("DB2Params")
                 If Not IsNothing(parms) Then
                     For Each attr As XmlAttribute In parms.Attributes
                         If Not attr.Name.StartsWith("rdIde") Then
-                            myInitStr2 &= attr.Name & "=" & attr.Value & ";"
+                            myInitStr &= attr.Name & "=" & attr.Value & ";"
                         End If
                     Next
                 End If
 
                 aConnection.dbConnectionType = ConnectionType.CN_TYPE_DB2
-                aConnection.ActualConnectionString = myInitStr2
-                aConnection.ConnectionString = myInitStr2
+                aConnection.ActualConnectionString = myInitStr
+                aConnection.ConnectionString = myInitStr
                 aConnection.DBType = xmlConnection.GetAttribute("Type")
 
             ElseIf (typeName = "iseries") Then
 
                 ' iSeries has no default port. The colon is added only when a port is given,
                 ' giving "DataSource=h:446" or just "DataSource=h".
-                Dim myCN6Port As String = xmlConnection.GetAttribute("DB2Port")
-                If myCN6Port.Length > 0 Then
-                    myCN6Port = ":" & myCN6Port
+                Dim iSeriesPort As String = xmlConnection.GetAttribute("DB2Port")
+                If iSeriesPort.Length > 0 Then
+                    iSeriesPort = ":" & iSeriesPort
                 End If
-                Dim myInitStr = "DataSource=" & xmlConnection.GetAttribute("DB2Server") & myCN6Port & ";Database=" & xmlConnection.GetAttribute("DB2Database") & ";UserID=" & xmlConnection.GetAttribute("DB2User") & ";Password=" & xmlConnection.GetAttribute("DB2Password") & ";"
+                Dim myInitStr = "DataSource=" & xmlConnection.GetAttribute("DB2Server") & iSeriesPort & ";Database=" & xmlConnection.GetAttribute("DB2Database") & ";UserID=" & xmlConnection.GetAttribute("DB2User") & ";Password=" & xmlConnection.GetAttribute("DB2Password") & ";"
 
                 Dim parms As XmlNode = xmlConnection.SelectSingleNode("DB2Params")
                 If Not IsNothing(parms) Then
