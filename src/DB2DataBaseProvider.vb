@@ -71,7 +71,6 @@ Public Class DB2DataBaseProvider
 
     Public Overrides Function GetRelations(Of T As DataBaseRelation)(Optional databaseName As String = Nothing) As System.Collections.Generic.List(Of T)
         Dim ret As New List(Of T)
-        Dim r As T = Nothing
 
         Try
             Using cn As IDbConnection = GetConnection()
@@ -82,9 +81,9 @@ Public Class DB2DataBaseProvider
                     Using rdr = cmd.ExecuteReader()
                         Dim pk_Db, pk_Schema, pk_Table, pk_Col, fk_Db, fk_Schema, fk_Table, fk_Col As String
                         While rdr.Read
-                            ' objName is the constraint name, so the columns of one foreign key
-                            ' end up in one relation.
-                            Dim objName As String = rdr.Item(8).ToString
+                            ' The relation ID is the constraint name, so the columns of one
+                            ' foreign key end up in one relation.
+                            Dim relationId As String = rdr.Item(8).ToString
                             ' A DBNull item becomes an empty string through ToString rather than
                             ' throwing.
                             pk_Db = rdr.Item(0).ToString
@@ -98,11 +97,11 @@ Public Class DB2DataBaseProvider
                             fk_Table = rdr.Item(6).ToString.Trim
                             fk_Col = rdr.Item(7).ToString
 
-                            Dim rd As DataBaseRelation = DataBaseRelation.GetOrCreate(ret, objName, pk_Schema, pk_Db, pk_Table, fk_Schema, fk_Db, fk_Table)
-                            Dim rdkc As New DataBaseRelationKeyColumns
-                            rdkc.pkColumn = pk_Col
-                            rdkc.fkColumn = fk_Col
-                            rd.keyColumns.Add(rdkc)
+                            Dim relation As DataBaseRelation = DataBaseRelation.GetOrCreate(ret, relationId, pk_Schema, pk_Db, pk_Table, fk_Schema, fk_Db, fk_Table)
+                            Dim keyColumn As New DataBaseRelationKeyColumns
+                            keyColumn.pkColumn = pk_Col
+                            keyColumn.fkColumn = fk_Col
+                            relation.keyColumns.Add(keyColumn)
 
                         End While
                     End Using
@@ -144,14 +143,14 @@ Public Class DB2DataBaseProvider
 
         Dim ret As New List(Of DataBaseColumn)
         Dim dt As DataTable
-        Dim sqlIF = GetTableColumnListQuery(schemaName, tableName, sqlSource)
+        Dim sql = GetTableColumnListQuery(schemaName, tableName, sqlSource)
 
         Try
             Using cn As IDbConnection = GetConnection()
                 cn.Open()
                 Using cmd = cn.CreateCommand
                     cmd.CommandTimeout = GetCommandTimeout()
-                    cmd.CommandText = sqlIF
+                    cmd.CommandText = sql
                     Using rdr = cmd.ExecuteReader()
                         ' The schema table has one row per result column, not per data row. The
                         ' reader is closed before those rows are walked, and if anything above
@@ -618,21 +617,21 @@ Public Class DB2DataBaseProvider
                     ' used as TABLE_CATALOG for every row. If no row comes back, the catalog stays
                     ' "".
                     cmd.CommandText = "SELECT current server from sysibm.sysdummy1"
-                    Using dr2 As IDataReader = cmd.ExecuteReader
-                        If dr2.Read Then
-                            dbCatalog = dr2.GetValue(0).ToString
+                    Using reader As IDataReader = cmd.ExecuteReader
+                        If reader.Read Then
+                            dbCatalog = reader.GetValue(0).ToString
                         End If
                     End Using
                     ' The first reader is disposed before the same command runs again, because
                     ' some providers allow only one open reader per connection.
                     cmd.CommandText = GetSchemaTableQuery()
-                    Using dr2 As IDataReader = cmd.ExecuteReader
-                        While dr2.Read
+                    Using reader As IDataReader = cmd.ExecuteReader
+                        While reader.Read
                             dr = ret.NewRow
                             dr("TABLE_CATALOG") = dbCatalog
-                            dr("TABLE_SCHEMA") = dr2.GetValue(0).ToString.Trim
-                            dr("TABLE_NAME") = dr2.GetValue(1).ToString
-                            tableType = dr2.GetValue(2).ToString
+                            dr("TABLE_SCHEMA") = reader.GetValue(0).ToString.Trim
+                            dr("TABLE_NAME") = reader.GetValue(1).ToString
+                            tableType = reader.GetValue(2).ToString
                             ' The default query only returns "T" or "V". The other labels cover
                             ' overridden queries, and any unmatched type is stored unchanged.
                             Select Case tableType

@@ -429,7 +429,6 @@ Public MustInherit Class DbProviderBase
         '
         'Get the schema table from the database
         '
-        Dim schemaTables As New List(Of DataBaseObject)
         Dim schemaTable As DataTable = Nothing
         Try
             '

@@ -136,7 +136,7 @@ Public Class MySqlDataBaseProvider
 	Public Overrides Function GetTableColumnList(schemaName As String, tableName As String, sqlSource As String) As List(Of DataBaseColumn)
 		Dim TabColList As New List(Of DataBaseColumn)
 		Dim oColumn As DataBaseColumn
-		Dim dblArrSum As Long = 0
+		Dim columnSize As Long = 0
 		Dim strSQL As String = GetTableColumnListQuery(schemaName, tableName, sqlSource)
 		Dim myTable As DataTable
 		Try
@@ -158,11 +158,11 @@ Public Class MySqlDataBaseProvider
 
 			For Each dr As DataRow In myTable.Rows
 				oColumn = New DataBaseColumn()
-				dblArrSum = CLng(dr("ColumnSize"))
+				columnSize = CLng(dr("ColumnSize"))
 				' A size of zero or less leaves characterMaxLength unset. This also keeps a
 				' negative value away from CULng, which would overflow.
-				If dblArrSum > 0 Then
-					oColumn.characterMaxLength = CULng(dblArrSum)
+				If columnSize > 0 Then
+					oColumn.characterMaxLength = CULng(columnSize)
 				End If
 				' A null scale or precision makes CInt throw, and that error is wrapped below.
 				oColumn.numbericScale = CInt(dr("NumericScale"))
@@ -299,14 +299,12 @@ Public Class MySqlDataBaseProvider
 	Protected Overridable Function GetSchemaTableQuery() As String
 		' SHOW FULL TABLES returns the name first and a Table_type column. Both are read
 		' below.
-		Dim strSql = "SHOW FULL TABLES"
-		Return strSql
+		Return "SHOW FULL TABLES"
 	End Function
 
 	''' <summary>Returns list of tables accessible to the user</summary>
 	''' <returns>The list of found tables or empty list if no tables were found</returns>
 	Public Overrides Function GetSchemaTable() As System.Data.DataTable
-		Dim strSql As String = ConnectionElement.GetAttribute("Type")
 		Dim dtTables As DataTable = DbProviderBase.CreateEmptySchemaTable()
 		Dim drNew As DataRow
 		Try
@@ -316,14 +314,14 @@ Public Class MySqlDataBaseProvider
 					cmSch.CommandTimeout = GetCommandTimeout()
 					cmSch.CommandText = GetSchemaTableQuery()
 					Try
-						Using dr2 As IDataReader = cmSch.ExecuteReader()
-							While (dr2.Read())
+						Using reader As IDataReader = cmSch.ExecuteReader()
+							While (reader.Read())
 								drNew = dtTables.NewRow()
 								' Any "::" in a name is replaced with "_".
-								drNew("TABLE_NAME") = dr2(0).ToString().Replace("::", "_")
+								drNew("TABLE_NAME") = reader(0).ToString().Replace("::", "_")
 								' Any type other than VIEW, such as BASE TABLE, is stored as
 								' TABLE.
-								drNew("TABLE_TYPE") = IIf(dr2("Table_type").ToString().Equals("VIEW"), "VIEW", "TABLE")
+								drNew("TABLE_TYPE") = IIf(reader("Table_type").ToString().Equals("VIEW"), "VIEW", "TABLE")
 								dtTables.Rows.Add(drNew)
 							End While
 						End Using
@@ -336,10 +334,10 @@ Public Class MySqlDataBaseProvider
 						End If
 
 						cmSch.CommandText = "SHOW TABLES"
-						Using dr2 As IDataReader = cmSch.ExecuteReader()
-							While (dr2.Read())
+						Using reader As IDataReader = cmSch.ExecuteReader()
+							While (reader.Read())
 								drNew = dtTables.NewRow()
-								drNew("TABLE_NAME") = dr2(0).ToString().Replace("::", "_")
+								drNew("TABLE_NAME") = reader(0).ToString().Replace("::", "_")
 								drNew("TABLE_TYPE") = "TABLE"
 								dtTables.Rows.Add(drNew)
 							End While

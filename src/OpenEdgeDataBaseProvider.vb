@@ -108,14 +108,14 @@ Public Class OpenEdgeDataBaseProvider
 					' SYSPROGRESS catalog tables are excluded, and only tables (T) and views
 					' (V) are returned.
 					cmSch.CommandText = "SELECT ""OWNER"", ""TBL"", ""TBLTYPE"" FROM ""SYSPROGRESS"".""SYSTABLES"" WHERE ""OWNER"" <> 'SYSPROGRESS' AND ""TBLTYPE"" IN ('T','V')"
-					Using dr2 As IDataReader = cmSch.ExecuteReader()
-						While (dr2.Read())
+					Using reader As IDataReader = cmSch.ExecuteReader()
+						While (reader.Read())
 							drNew = dtTables.NewRow()
-							drNew("TABLE_SCHEMA") = dr2.GetString(0)
-							drNew("TABLE_NAME") = dr2.GetString(1)
+							drNew("TABLE_SCHEMA") = reader.GetString(0)
+							drNew("TABLE_NAME") = reader.GetString(1)
 							' Only "T" maps to TABLE. Every other returned type is stored as
 							' VIEW.
-							If dr2.GetString(2) = "T" Then
+							If reader.GetString(2) = "T" Then
 								drNew("TABLE_TYPE") = "TABLE"
 							Else
 								drNew("TABLE_TYPE") = "VIEW"

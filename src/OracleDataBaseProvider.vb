@@ -134,13 +134,13 @@ Public Class OracleDataBaseProvider
                     Dim col As New DataBaseColumn
                     col.characterMaxLength = row("ColumnSize")
 
-                    Dim numSc As Object = row("NumericScale")
+                    Dim numericValue As Object = row("NumericScale")
                     ' NumericScale and NumericPrecision may be DBNull for non-numeric columns. In
                     ' that case the column keeps its default value.
-                    If Not numSc Is Nothing AndAlso Not IsDBNull(numSc) Then col.numbericScale = numSc
+                    If Not numericValue Is Nothing AndAlso Not IsDBNull(numericValue) Then col.numbericScale = numericValue
 
-                    numSc = row("NumericPrecision")
-                    If Not numSc Is Nothing AndAlso Not IsDBNull(numSc) Then col.numericPrecision = numSc
+                    numericValue = row("NumericPrecision")
+                    If Not numericValue Is Nothing AndAlso Not IsDBNull(numericValue) Then col.numericPrecision = numericValue
 
                     Dim obType As Object = row("DataType")
                     ' For a query source the type comes from the CLR type name after digits are
@@ -206,8 +206,8 @@ Public Class OracleDataBaseProvider
         ' Only the part before the first parenthesis is kept, and then every non-letter is
         ' removed. For example, "NUMBER(10,2)" becomes "number", and "VARCHAR2" becomes "varchar".
         If columnType.Contains("(") Then columnType = columnType.Split("("c)(0)
-        Dim chrAlphaX As New System.Text.RegularExpressions.Regex("[^a-zA-Z]")
-        columnType = chrAlphaX.Replace(columnType, "").ToLower()
+        Dim nonLetters As New System.Text.RegularExpressions.Regex("[^a-zA-Z]")
+        columnType = nonLetters.Replace(columnType, "").ToLower()
         Select Case columnType
             Case "int"
                 Return OleDbType.BigInt

@@ -32,15 +32,15 @@ Public Class PostgreSqlDataBaseProvider
                             Dim strRelationID As String = CStr(reader.Item(6))
                             ' CStr throws on a DBNull value, and the Catch below turns that into a
                             ' relations error.
-                            Dim fkjTableSchema As String = CStr(reader.Item(0))
-                            Dim fkjTableName As String = CStr(reader.Item(1))
+                            Dim fkTableSchema As String = CStr(reader.Item(0))
+                            Dim fkTableName As String = CStr(reader.Item(1))
                             Dim fkColumn As String = CStr(reader.Item(2))
-                            Dim pkjTableSchema As String = CStr(reader.Item(3))
-                            Dim pkjTableName As String = CStr(reader.Item(4))
+                            Dim pkTableSchema As String = CStr(reader.Item(3))
+                            Dim pkTableName As String = CStr(reader.Item(4))
                             Dim pkColumn As String = CStr(reader.Item(5))
 
                             'Get the existing DataBaseRelation (if any) for the specified pkTableName, fkTableName, and fkColumn
-                            Dim relation As T = DataBaseRelation.GetOrCreate(Of T)(relations, strRelationID, pkjTableSchema, "", pkjTableName, fkjTableSchema, "", fkjTableName)
+                            Dim relation As T = DataBaseRelation.GetOrCreate(Of T)(relations, strRelationID, pkTableSchema, "", pkTableName, fkTableSchema, "", fkTableName)
 
                             'Add the column keys.
                             Dim k As New DataBaseRelationKeyColumns
@@ -276,7 +276,6 @@ Public Class PostgreSqlDataBaseProvider
     Public Overrides Function RunQuery(ByVal commandText As String, ByVal databaseName As String) As DataSet
         Dim newSet As New DataSet("TestData")
         Dim schemaTable As DataTable
-        Dim objects As New List(Of DataBaseObject)
 
         schemaTable = Nothing
         Try
