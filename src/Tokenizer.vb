@@ -85,7 +85,7 @@ Friend Class Tokenizer
 
     Private Sub subAddToken(ByRef TokenString As String, _
                   ByVal sMatchValue As String, _
-                  ByVal nMatchIndex As String, _
+                  ByVal nMatchIndex As Integer, _
                   ByVal LookForBracketingQuotes As Boolean, _
                   ByVal bUniqueValuesOnly As Boolean)
 
@@ -111,12 +111,12 @@ Friend Class Tokenizer
 
         Tokens(nTotal).Text = sMatchValue
 
-        sNameParts = sMatchValue.Split(CChar("."))
+        sNameParts = sMatchValue.Split("."c)
 
         Dim sEncodedNameParts() As String
         ' For "@Request!Html!Url.x~", Type is "Request" and Encodings is {"Html", "Url"}.
         If sNameParts(0).Contains("!") Then
-            sEncodedNameParts = sNameParts(0).Split(CChar("!"))
+            sEncodedNameParts = sNameParts(0).Split("!"c)
             ReDim Tokens(nTotal).Encodings(sEncodedNameParts.Length - 2)
             For i = 1 To sEncodedNameParts.Length - 1
                 Tokens(nTotal).Encodings(i - 1) = sEncodedNameParts(i)
@@ -176,12 +176,12 @@ Friend Class Tokenizer
         ' Flags a token only when the same quote character sits directly before and after it. A
         ' token at index 0 or at the end of the string is never flagged.
         If LookForBracketingQuotes AndAlso nMatchIndex > 0 Then
-            nLenOfTag = CDbl(nMatchIndex) + sMatchValue.Length
+            nLenOfTag = nMatchIndex + sMatchValue.Length
             If nLenOfTag < TokenString.Length Then
-                If TokenString(CDbl(nMatchIndex) - 1) = """" _
+                If TokenString(nMatchIndex - 1) = """" _
                   AndAlso TokenString.Substring(nLenOfTag, 1) = """" Then
                     Tokens(Tokens.Length - 1).DoubleQuoted = True
-                ElseIf TokenString(CDbl(nMatchIndex) - 1) = "'" _
+                ElseIf TokenString(nMatchIndex - 1) = "'" _
                    AndAlso TokenString.Substring(nLenOfTag, 1) = "'" Then
                     Tokens(Tokens.Length - 1).SingleQuoted = True
                 End If

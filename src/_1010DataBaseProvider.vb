@@ -8,7 +8,7 @@ Public Class _1010DataBaseProvider
     End Property
 
     Protected Overrides Function GetNativeProviderType(ByVal drCol As DataRow) As MySqlDbType
-        Dim myType As Integer = CType(MyBase.GetNativeProviderType(drCol), Integer)
+        Dim myType As MySqlDbType = MyBase.GetNativeProviderType(drCol)
 
         If myType = MySqlDbType.Enum Then
             Return MySqlDbType.Text
